@@ -35,15 +35,19 @@ Public Class UpdaterTests
     Private Sub AssertNothingReplaced()
         Assert.Equal("old", File.ReadAllText(Path.Combine(Folder, "a.dll")))
         Assert.True(File.Exists(Path.Combine(Folder, "a.dll~")))
-        Assert.False(File.Exists(Path.Combine(Folder, "sub", "b.txt")))
+        Assert.True(File.Exists(Path.Combine(Folder, "sub", "b.txt~")))
+    End Sub
+
+    Private Sub AssertUpdated()
+        Assert.Equal("new", File.ReadAllText(Path.Combine(Folder, "a.dll")))
+        Assert.True(File.Exists(Path.Combine(Folder, "sub", "b.txt")))
+        Assert.Empty(Directory.GetFiles(Folder, "*~", SearchOption.AllDirectories))
     End Sub
 
     <Fact>
     Public Sub ReplacesDownloadedFilesInItsFolderAndSubfolders()
         Assert.True(Run("mono", "URUpdate.exe NoProcessHasThisName").WaitForExit(60000))
-        Assert.Equal("new", File.ReadAllText(Path.Combine(Folder, "a.dll")))
-        Assert.True(File.Exists(Path.Combine(Folder, "sub", "b.txt")))
-        Assert.Empty(Directory.GetFiles(Folder, "*~", SearchOption.AllDirectories))
+        AssertUpdated()
     End Sub
 
     <Fact>
@@ -57,8 +61,7 @@ Public Class UpdaterTests
         Box("OK", Click)
         Assert.True(updater.WaitForExit(60000))
         Assert.Equal(0, updater.ExitCode)
-        Assert.Equal("new", File.ReadAllText(Path.Combine(Folder, "a.dll")))
-        Assert.Empty(Directory.GetFiles(Folder, "*~", SearchOption.AllDirectories))
+        AssertUpdated()
     End Sub
 
     <Fact>
@@ -68,7 +71,6 @@ Public Class UpdaterTests
         Box("Cancel", Click)
         Assert.True(updater.WaitForExit(60000))
         AssertNothingReplaced()
-        Assert.True(File.Exists(Path.Combine(Folder, "sub", "b.txt~")))
     End Sub
 
     <Fact>
