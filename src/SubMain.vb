@@ -11,7 +11,7 @@ Module SubMain
             a = System.Environment.GetCommandLineArgs(1)
         End If
         While Process.GetProcessesByName(a).Length > 0
-            Dim c = MsgBox("检测到" & a & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel + MsgBoxStyle.Question, "未更新成功")
+            Dim c = MsgBox("检测到" & a & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel, "未更新成功")
             ' Cancel exits before any file is replaced.
             If c = MsgBoxResult.Cancel Then
                 End
@@ -19,7 +19,7 @@ Module SubMain
         End While
         更新下载成功的文件(Application.StartupPath)
         If File.Exists(Application.StartupPath & "\" & a & ".exe") Then
-            Process.Start(a & ".exe")
+            Process.Start(Application.StartupPath & "\" & a & ".exe")
         End If
     End Sub
     Private Sub 更新下载成功的文件(ByVal Path As String)

@@ -19,8 +19,8 @@ Public Class UpdaterTests
         File.WriteAllText(Path.Combine(Folder, "sub", "b.txt~"), "b")
     End Sub
 
-    Private Function Run(fileName As String, Optional arguments As String = "") As Process
-        Dim info As New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .WorkingDirectory = Folder}
+    Private Function Run(fileName As String, Optional arguments As String = "", Optional workingDirectory As String = Nothing) As Process
+        Dim info As New ProcessStartInfo(fileName, arguments) With {.UseShellExecute = False, .WorkingDirectory = If(workingDirectory, Folder)}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
         Dim p = Process.Start(info)
         Started.Add(p)
@@ -76,10 +76,16 @@ Public Class UpdaterTests
     <Fact>
     Public Sub StartsURCalendarAgainWhenItLiesBeside()
         File.Copy(StandIn, Path.Combine(Folder, "URCalendar.exe"))
-        Assert.True(Run("mono", "URUpdate.exe").WaitForExit(60000))
-        Dim restarted = Process.GetProcessesByName("URCalendar")
-        Started.AddRange(restarted)
-        Assert.NotEmpty(restarted)
+        ' Started from its own folder, and from another one.
+        For Each workingDirectory In {Folder, Path.GetTempPath()}
+            Assert.True(Run("mono", Path.Combine(Folder, "URUpdate.exe"), workingDirectory).WaitForExit(60000))
+            Dim restarted = Process.GetProcessesByName("URCalendar")
+            Started.AddRange(restarted)
+            Assert.NotEmpty(restarted)
+            For Each p In restarted
+                p.Kill() : p.WaitForExit()
+            Next
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
