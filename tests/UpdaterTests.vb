@@ -80,7 +80,6 @@ Public Class UpdaterTests
         For Each workingDirectory In {Folder, Path.GetTempPath()}
             Assert.True(Run("mono", Path.Combine(Folder, "URUpdate.exe"), workingDirectory).WaitForExit(60000))
             Dim restarted = Process.GetProcessesByName("URCalendar")
-            Started.AddRange(restarted)
             Assert.NotEmpty(restarted)
             For Each p In restarted
                 p.Kill() : p.WaitForExit()
