@@ -5,21 +5,21 @@ Imports System.Diagnostics
 Module SubMain
     Sub Main()
         Thread.Sleep(3000)
-        Dim a As String = "URCalendar"
+        Dim processName As String = "URCalendar"
         ' The first argument replaces the default process name to wait for.
         If System.Environment.GetCommandLineArgs.Length > 1 Then
-            a = System.Environment.GetCommandLineArgs(1)
+            processName = System.Environment.GetCommandLineArgs(1)
         End If
-        While Process.GetProcessesByName(a).Length > 0
-            Dim c = MsgBox("检测到" & a & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel, "未更新成功")
+        While Process.GetProcessesByName(processName).Length > 0
+            Dim c = MsgBox("检测到" & processName & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel, "未更新成功")
             ' Cancel exits before any file is replaced.
             If c = MsgBoxResult.Cancel Then
                 End
             End If
         End While
         更新下载成功的文件(Application.StartupPath)
-        If File.Exists(Application.StartupPath & "\" & a & ".exe") Then
-            Process.Start(Application.StartupPath & "\" & a & ".exe")
+        If File.Exists(Application.StartupPath & "\" & processName & ".exe") Then
+            Process.Start(Application.StartupPath & "\" & processName & ".exe")
         End If
     End Sub
     Private Sub 更新下载成功的文件(ByVal Path As String)
