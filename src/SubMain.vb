@@ -11,9 +11,8 @@ Module SubMain
             processName = System.Environment.GetCommandLineArgs(1)
         End If
         While Process.GetProcessesByName(processName).Length > 0
-            Dim c = MsgBox("检测到" & processName & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel, "未更新成功")
             ' Cancel exits before any file is replaced.
-            If c = MsgBoxResult.Cancel Then
+            If MsgBox("检测到" & processName & "未关闭，请关闭后重试。" & vbCrLf & vbCrLf & "Please close URCalendar first.", MsgBoxStyle.Critical + vbOKCancel, "未更新成功") = MsgBoxResult.Cancel Then
                 End
             End If
         End While
