@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Math
 Imports System.Threading
 Imports System.Diagnostics
 Module SubMain
